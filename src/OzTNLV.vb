@@ -30,8 +30,8 @@ Partial Public Class OzTNLV
         Public _TxtSize As SizeF
         Public Sub New(ByVal _File As String)
             _FullPath = _File
-            If _File.IndexOf("\") > -1 Then
-                _FileName = _File.Substring(_File.LastIndexOf("\") + 1)
+            If _File.IndexOfAny("\/".ToCharArray) > -1 Then
+                _FileName = _File.Substring(_File.LastIndexOfAny("\/".ToCharArray) + 1)
             Else
                 _FileName = _File
             End If
@@ -208,23 +208,23 @@ Partial Public Class OzTNLV
         ByVal hObject As Integer) As Integer
 
     Declare Function BitBlt Lib "gdi32.dll" ( _
-        ByVal hDestDC As Integer, _
+        ByVal hDestDC As IntPtr, _
         ByVal x As Integer, _
         ByVal y As Integer, _
         ByVal nWidth As Integer, _
         ByVal nHeight As Integer, _
-        ByVal hSrcDC As Integer, _
+        ByVal hSrcDC As IntPtr, _
         ByVal xSrc As Integer, _
         ByVal ySrc As Integer, _
         ByVal dwRop As Integer) As Long
 
     Declare Function StretchBlt Lib "gdi32.dll" ( _
-        ByVal hdc As Integer, _
+        ByVal hdc As IntPtr, _
         ByVal x As Integer, _
         ByVal y As Integer, _
         ByVal nWidth As Integer, _
         ByVal nHeight As Integer, _
-        ByVal hSrcDC As Integer, _
+        ByVal hSrcDC As IntPtr, _
         ByVal xSrc As Integer, _
         ByVal ySrc As Integer, _
         ByVal nSrcWidth As Integer, _
@@ -232,7 +232,7 @@ Partial Public Class OzTNLV
         ByVal dwRop As Integer) As Boolean
 
     Declare Function SetStretchBltMode Lib "gdi32.dll" ( _
-        ByVal hdc As Integer, _
+        ByVal hdc As IntPtr, _
         ByVal stretchmode As Integer) As Integer
 
     Declare Function ReleaseDC Lib "user32.dll" ( _
@@ -522,6 +522,9 @@ Partial Public Class OzTNLV
         ' ZIP entry names are read as Shift_JIS.
         _Opt.Encoding = System.Text.Encoding.GetEncoding("shift_jis")
         _Shell = New IWshRuntimeLibrary.WshShell
+        _BGW.RunWorkerAsync()
+    End Sub
+    Private Sub _MsDx()
     End Sub
 #End Region
 
@@ -531,7 +534,6 @@ Partial Public Class OzTNLV
             ' Nothing to load when neither a folder nor a file list is set. In that case the
             ' existing items are kept.
             If _SrcDir = "" AndAlso _SrcFileList.Count = 0 Then Exit Sub
-            _LVIList.Clear()
             _SelCnt = 0
             _SelIdx = -1
             _PrvSelIdx = -1
@@ -558,6 +560,20 @@ Partial Public Class OzTNLV
         End Try
     End Sub
     ''' <summary>
+    ''' Fills _LVIList with one entry per path, in the order given. _Idx is the entry's position.
+    ''' </summary>
+    Private Sub _ChkItem(ByVal _Files() As String)
+        Try
+            For Each _File As String In _Files
+                Dim _Item As New _LVI(_File)
+                _Item._Idx = _LVIList.Count
+                _LVIList.Add(_Item)
+            Next
+        Catch ex As Exception
+            _LogOut(ex)
+        End Try
+    End Sub
+    ''' <summary>
     ''' Returns full paths of the files directly inside a folder, or of the image entries directly
     ''' inside one folder of a ZIP. It returns Nothing when nothing can be read.
     ''' </summary>
@@ -567,6 +583,8 @@ Partial Public Class OzTNLV
         Dim _Ext As String
         Try
             _RetAry = Nothing
+            ' A plain .zip path stands for the archive's root.
+            If _SrcDir.ToLower.EndsWith(".zip") Then _SrcDir &= "::"
             If _SrcDir.Contains("::") Then 'zipファイルは専用処理
                 If Not _ZipEnb Then
                     Return Nothing
@@ -594,7 +612,7 @@ Partial Public Class OzTNLV
                                     If Array.IndexOf(_ExtList, _Ext) > -1 Then
                                         _Idx += 1
                                         ReDim Preserve _RetAry(_Idx)
-                                        _RetAry(_Idx) = (_ArcFile & "::\" & _ArcDir & msg).Replace("/", "\")
+                                        _RetAry(_Idx) = (_ArcFile & "::" & _ArcDir & msg).Replace("/", "\")
                                     End If
                                 End If
                             End If
@@ -749,8 +767,7 @@ Partial Public Class OzTNLV
     ''' </summary>
     Private Function _MakTNImg(ByVal _SrcBMP As Bitmap) As Bitmap
         Dim _RetBMP As Bitmap
-        Dim _hBMP, _sdc, _tdc, _wnd As IntPtr
-        Dim _rtn As Integer
+        Dim _hBMP, _sdc, _tdc, _wnd, _rtn As IntPtr
         Dim _SW, _SH, _TW, _TH As Integer
         Dim _sw2, _sh2 As Integer
         Dim _ZM As Single
@@ -858,9 +875,9 @@ Partial Public Class OzTNLV
 
 #Region "DDS関連"
     ''' <summary>
-    ''' Loop on the background worker. It sleeps in Monitor.Wait until _MakList pulses, takes the
-    ''' newest path and starts a fresh thread to build the list. Cancellation is checked only when
-    ''' the loop wakes, so it is seen after the next pulse.
+    ''' Loop on the background worker. Unless a request is already queued, it sleeps in Monitor.Wait
+    ''' until _MakList pulses, takes the newest path and starts a fresh thread to build the list.
+    ''' Cancellation is checked only when the loop wakes, so it is seen after the next pulse.
     ''' </summary>
     Private Sub _BGW_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles _BGW.DoWork
         Try
@@ -876,7 +893,7 @@ Partial Public Class OzTNLV
                     Return
                 End If
                 If Monitor.TryEnter(_Q_TN) Then
-                    Monitor.Wait(_Q_TN)
+                    If _Q_TN.Count = 0 Then Monitor.Wait(_Q_TN)
                     If _Q_TN.Count > 0 Then
                         _Dir = New String(_Q_TN.Pop).Trim
                         ' Only the newest request counts. Anything left on the stack is dropped so
@@ -917,7 +934,8 @@ Partial Public Class OzTNLV
     ''' </summary>
     Private Sub _BGWSubClr()
         Try
-            Items.Clear()
+            ' The item collection can't be changed once VirtualMode is on.
+            If Not VirtualMode Then Items.Clear()
             ' The virtual size is reset before _LVIList is cleared, so RetrieveVirtualItem and
             ' DrawItem are never asked for an index past the end of the list.
             VirtualListSize = 0 'インデックス フィールドを作成する場合に再入禁止
@@ -1065,6 +1083,7 @@ Partial Public Class OzTNLV
             _PrvDrwIdx = _Idx
             _PrvSel = _IsSel
             _bmp = _LVIList(_Idx)._IcnBMP
+            _Grp.FillRectangle(_BrsBck, e.Bounds)
 
             If _bmp IsNot Nothing Then
                 ' Top alignment centres the bitmap in the item bounds and places the check box 3
@@ -1083,7 +1102,7 @@ Partial Public Class OzTNLV
                             _chkW = 21
                         End If
                     Else
-                        _chkW = e.Bounds.X + CInt((_MW - e.Bounds.Width) / 2)
+                        _chkW = e.Bounds.X + CInt((e.Bounds.Width - _sz.Width) / 2)
                     End If
                     _CBPnt = New Point(_DrW, _CBY)
                 Else
@@ -1115,7 +1134,7 @@ Partial Public Class OzTNLV
             End If
 
             If _IsSel Then
-                _Col = Brushes.Red
+                _Col = _BrsSel
             Else
                 _Col = Brushes.Black
             End If
@@ -1137,7 +1156,6 @@ Partial Public Class OzTNLV
             End If
             _sf = New RectangleF(_chkW, _DrH, _W, _H)
             _Grp.DrawString(e.Item.Text, e.Item.Font, _Col, _sf)
-            _Grp.Dispose()
         Catch ex As Exception
             _LogOut(ex)
         End Try
@@ -1264,6 +1282,19 @@ Partial Public Class OzTNLV
     Private Sub Me_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseEnter
         Try
             Focus()
+        Catch ex As Exception
+            _LogOut(ex)
+        End Try
+    End Sub
+    ''' <summary>
+    ''' Records a press: where it began, in screen coordinates, and that a drag may follow. The
+    ''' native selection change of the click is left to Me_MouseUp.
+    ''' </summary>
+    Private Sub Me_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+        Try
+            _StrPnt = Cursor.Position
+            _InDrag = True
+            _NoWk2 = True
         Catch ex As Exception
             _LogOut(ex)
         End Try
@@ -1517,7 +1548,7 @@ Partial Public Class OzTNLV
         End Try
     End Sub
     Private Sub Me_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
-        _MouMov()
+        If _InDrag AndAlso Control.MouseButtons <> Windows.Forms.MouseButtons.None Then _MouMov()
     End Sub
 #End Region
 

@@ -1,0 +1,104 @@
+' Jobs 1 to 5: what the control lists, and the thumbnails it draws.
+Public Class ListTests
+    Private Shared Function Pixel(ByVal _Bmp As Bitmap, ByVal _X As Integer, ByVal _Y As Integer) As Integer
+        Return _Bmp.GetPixel(_X, _Y).ToArgb()
+    End Function
+
+    <Fact>
+    Public Sub Folder_ListsItsFilesSorted()
+        Dim _Dir As String = TestList.NewFolder()
+        For Each _Name As String In {"c.png", "a.png", "b.png"}
+            TestList.NewImage(Path.Combine(_Dir, _Name), 8, 8, Color.Green)
+        Next
+        Dim _Want() As String = {"a.png", "b.png", "c.png"}.Select(Function(n) Path.Combine(_Dir, n)).ToArray()
+        Using _List As New TestList
+            _List.Build(Sub() _List.OzDirectory = _Dir)
+            Assert.Equal(_Want, _List.AllFiles)
+            Assert.Equal(_Want, _List.OzAllFiles)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Folder_ThumbnailIsScaledIntoItsSizeAndCentred()
+        Dim _Dir As String = TestList.NewFolder()
+        TestList.NewImage(Path.Combine(_Dir, "wide.png"), 200, 100, Color.Red)
+        Using _List As New TestList
+            _List.OzThumbnailSize = New Size(32, 32)
+            _List.Build(Sub() _List.OzDirectory = _Dir)
+            _List.ClickItem(0)
+            Dim _Bmp As Bitmap = _List.Selected.SelectedBitmap(0)
+            Assert.Equal(New Size(32, 32), _Bmp.Size)
+            Assert.Equal(Color.Red.ToArgb(), Pixel(_Bmp, 16, 16))
+            Assert.Equal(0, _Bmp.GetPixel(16, 2).A)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThumbsFolder_IsUsedInsteadOfTheSource()
+        Dim _Dir As String = TestList.NewFolder()
+        TestList.NewImage(Path.Combine(_Dir, "a.png"), 32, 32, Color.Blue)
+        TestList.NewImage(Path.Combine(_Dir, "thumbs", "a.png"), 32, 32, Color.Red)
+        Using _List As New TestList
+            _List.Build(Sub() _List.OzDirectory = _Dir)
+            _List.ClickItem(0)
+            Assert.Equal(Color.Red.ToArgb(), Pixel(_List.Selected.SelectedBitmap(0), 16, 16))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileList_ReportsTheFirstPathAsGiven()
+        Dim _Dir As String = TestList.NewFolder()
+        Dim _B As String = TestList.NewImage(Path.Combine(_Dir, "b.png"), 8, 8, Color.Green)
+        Dim _A As String = TestList.NewImage(Path.Combine(_Dir, "a.png"), 8, 8, Color.Green)
+        Using _List As New TestList
+            _List.Build(Sub() _List.OzSrcFiles = New List(Of String) From {_B, _A})
+            Assert.Equal("current 0 " & _B, _List.Events(0))
+            Assert.Equal({_A, _B}, _List.AllFiles)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Zip_ListsTheImagesDirectlyInTheFolderAndDecodesThem()
+        Dim _Dir As String = TestList.NewFolder()
+        Dim _Zip As String = Path.Combine(_Dir, "arc.zip")
+        Using _Arc As New Ionic.Zip.ZipFile
+            _Arc.AddFile(TestList.NewImage(Path.Combine(_Dir, "b.png"), 16, 16, Color.Red), "")
+            _Arc.AddFile(TestList.NewImage(Path.Combine(_Dir, "a.png"), 16, 16, Color.Red), "")
+            _Arc.AddFile(TestList.NewImage(Path.Combine(_Dir, "d.png"), 16, 16, Color.Red), "sub")
+            _Arc.AddEntry("notes.txt", "not an image")
+            _Arc.Save(_Zip)
+        End Using
+        Dim _Arch As String = _Zip.Replace("/", "\")
+        Using _List As New TestList
+            _List.Build(Sub() _List.OzDirectory = _Zip & "::")
+            Assert.Equal({_Arch & "::\a.png", _Arch & "::\b.png"}, _List.AllFiles)
+            _List.ClickItem(0)
+            Assert.Equal(Color.Red.ToArgb(), Pixel(_List.Selected.SelectedBitmap(0), 16, 16))
+
+            _List.Build(Sub() _List.OzDirectory = _Zip & "::\sub")
+            Assert.Equal({_Arch & "::\sub\d.png"}, _List.AllFiles)
+
+            _List.OzEnableZip = False
+            _List.Build(Sub() _List.OzDirectory = _Zip & "::")
+            Assert.Null(_List.AllFiles)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Shortcut_ToAFolderListsIt_ToAFileReportsItsTarget()
+        Dim _Dir As String = TestList.NewFolder()
+        Dim _Img As String = TestList.NewImage(Path.Combine(_Dir, "a.png"), 32, 32, Color.Red)
+        Dim _ToDir As String = TestList.NewShortcut(Path.Combine(TestList.NewFolder(), "dir.lnk"), _Dir)
+        Dim _ToImg As String = TestList.NewShortcut(Path.Combine(TestList.NewFolder(), "img.lnk"), _Img)
+        Using _List As New TestList
+            _List.Build(Sub() _List.OzDirectory = _ToDir)
+            Assert.Equal({_Img}, _List.AllFiles)
+
+            _List.Build(Sub() _List.OzSrcFiles = New List(Of String) From {_ToImg})
+            _List.Events.Clear()
+            _List.ClickItem(0)
+            Assert.Equal({"current 0 " & _Img, "selected " & _Img}, _List.Events)
+            Assert.Equal(Color.Red.ToArgb(), Pixel(_List.Selected.SelectedBitmap(0), 16, 16))
+        End Using
+    End Sub
+End Class
