@@ -1360,7 +1360,7 @@ Partial Public Class OzTNLV
         Dim _Idx, _mIdx, _TIdx As Integer
         Dim _IsSel As Boolean
         Try
-            If _NoWk2 Then Exit Sub
+            If _NoWk2 OrElse _NoWk Then Exit Sub
             If SelectedIndices.Count = 0 Then
                 If _SelIdxAry Is Nothing OrElse _SelIdxAry.Length = 0 Then Exit Sub
                 _Idx = -1
@@ -1481,9 +1481,7 @@ Partial Public Class OzTNLV
                     End If
                 End If
                 _WkLVI._IsSel = _Val
-                _WkLVI._LVItm.Selected = _Val
                 _LVIList(_Idx) = _WkLVI
-                Items.Item(_Idx).Selected = _Val
                 Cursor = Cursors.Arrow
                 EnsureVisible(_Idx)
                 EndUpdate()

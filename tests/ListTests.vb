@@ -59,15 +59,7 @@ Public Class ListTests
 
     <Fact>
     Public Sub Zip_ListsTheImagesDirectlyInTheFolderAndDecodesThem()
-        Dim _Dir As String = TestList.NewFolder()
-        Dim _Zip As String = Path.Combine(_Dir, "arc.zip")
-        Using _Arc As New Ionic.Zip.ZipFile
-            _Arc.AddFile(TestList.NewImage(Path.Combine(_Dir, "b.png"), 16, 16, Color.Red), "")
-            _Arc.AddFile(TestList.NewImage(Path.Combine(_Dir, "a.png"), 16, 16, Color.Red), "")
-            _Arc.AddFile(TestList.NewImage(Path.Combine(_Dir, "d.png"), 16, 16, Color.Red), "sub")
-            _Arc.AddEntry("notes.txt", "not an image")
-            _Arc.Save(_Zip)
-        End Using
+        Dim _Zip As String = TestList.NewZip(Path.Combine(TestList.NewFolder(), "arc.zip"), "b.png", "a.png", "sub/d.png", "notes.txt")
         Dim _Arch As String = _Zip.Replace("/", "\")
         Using _List As New TestList
             _List.Build(Sub() _List.OzDirectory = _Zip & "::")

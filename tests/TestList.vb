@@ -10,9 +10,10 @@ Public Class TestList
     Public AllFiles() As String
     Public Completed As Boolean
     Public Selected As OzSelectedIndexChangedEventArgs
-    Private ReadOnly _Form As New Form With {.Size = New Size(400, 300)}
+    Private ReadOnly _Form As New Form With {.Size = New Size(400, 300), .StartPosition = FormStartPosition.Manual}
 
-    Public Sub New()
+    Public Sub New(Optional ByVal _Top As Integer = 0)
+        _Form.Location = New Point(0, _Top)
         Dock = DockStyle.Fill
         _Form.Controls.Add(Me)
         _Form.Show()
@@ -61,10 +62,13 @@ Public Class TestList
         Loop While DateTime.Now < _End
     End Sub
 
+    Public Sub Press(ByVal _Button As MouseButtons, ByVal _Pnt As Point)
+        OnMouseDown(New MouseEventArgs(_Button, 1, _Pnt.X, _Pnt.Y, 0))
+    End Sub
+
     Public Sub Mouse(ByVal _Button As MouseButtons, ByVal _Pnt As Point)
-        Dim _Args As New MouseEventArgs(_Button, 1, _Pnt.X, _Pnt.Y, 0)
-        OnMouseDown(_Args)
-        OnMouseUp(_Args)
+        Press(_Button, _Pnt)
+        OnMouseUp(New MouseEventArgs(_Button, 1, _Pnt.X, _Pnt.Y, 0))
     End Sub
 
     Public Sub ClickItem(ByVal _Idx As Integer)
@@ -111,6 +115,18 @@ Public Class TestList
             _Bmp.Save(_File, Imaging.ImageFormat.Png)
         End Using
         Return _File
+    End Function
+
+    ''' <summary>A ZIP holding a red 16x16 PNG under each entry name given.</summary>
+    Public Shared Function NewZip(ByVal _Zip As String, ByVal ParamArray _Entries() As String) As String
+        Dim _Png() As Byte = File.ReadAllBytes(NewImage(_Zip & ".png", 16, 16, Color.Red))
+        Using _Arc As New Ionic.Zip.ZipFile
+            For Each _Entry As String In _Entries
+                _Arc.AddEntry(_Entry, _Png)
+            Next
+            _Arc.Save(_Zip)
+        End Using
+        Return _Zip
     End Function
 
     ''' <summary>A .lnk file holding only the header and LinkInfo with its LocalBasePath.</summary>
