@@ -1354,7 +1354,8 @@ Partial Public Class OzTNLV
     End Sub
     ''' <summary>
     ''' Mirrors the native selection into the _IsSel flags when it changes by keyboard or code. Only
-    ''' the first selected index is considered, and its flag is toggled.
+    ''' the first selected index is considered, and its flag is toggled. The native changes that
+    ''' _SelItm makes itself (_NoWk) are not mirrored back.
     ''' </summary>
     Private Sub Me_SelectChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SelectedIndexChanged
         Dim _Idx, _mIdx, _TIdx As Integer

@@ -52,7 +52,7 @@ Public Class ListTests
         Dim _A As String = TestList.NewImage(Path.Combine(_Dir, "a.png"), 8, 8, Color.Green)
         Using _List As New TestList
             _List.Build(Sub() _List.OzSrcFiles = New List(Of String) From {_B, _A})
-            Assert.Equal("current 0 " & _B, _List.Events(0))
+            Assert.Equal("current 0 " & _B, _List.Heard(0))
             Assert.Equal({_A, _B}, _List.AllFiles)
         End Using
     End Sub
@@ -87,9 +87,9 @@ Public Class ListTests
             Assert.Equal({_Img}, _List.AllFiles)
 
             _List.Build(Sub() _List.OzSrcFiles = New List(Of String) From {_ToImg})
-            _List.Events.Clear()
+            _List.Heard.Clear()
             _List.ClickItem(0)
-            Assert.Equal({"current 0 " & _Img, "selected " & _Img}, _List.Events)
+            Assert.Equal({"current 0 " & _Img, "selected " & _Img}, _List.Heard)
             Assert.Equal(Color.Red.ToArgb(), Pixel(_List.Selected.SelectedBitmap(0), 16, 16))
         End Using
     End Sub

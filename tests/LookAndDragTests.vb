@@ -52,7 +52,7 @@ Public Class LookAndDragTests
         Dim _Img As String = TestList.NewImage(Path.Combine(_Dir, "a.png"), 16, 16, Color.Red)
         Using _List As New TestList
             _List.Build(Sub() _List.Drop(_Zip))
-            Assert.Equal("directory " & _Zip, _List.Events(0))
+            Assert.Equal("directory " & _Zip, _List.Heard(0))
             Assert.Equal({_Zip.Replace("/", "\") & "::\a.png"}, _List.AllFiles)
 
             _List.Build(Sub() _List.Drop(_Img, Path.Combine(_Dir, "missing.png")))
@@ -76,10 +76,10 @@ Public Class LookAndDragTests
             _Xdo.WaitForExit()
             Assert.Equal({_File}, _Dst.AllFiles)
 
-            _Src.Events.Clear()
+            _Src.Heard.Clear()
             _Src.Press(MouseButtons.Left, _Src.PointToClient(New Point(_X, _Y)))
             _Src.Drop(Path.GetDirectoryName(_File))
-            Assert.Empty(_Src.Events)
+            Assert.Empty(_Src.Heard)
         End Using
     End Sub
 End Class

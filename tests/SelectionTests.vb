@@ -17,7 +17,7 @@ Public Class SelectionTests
             Dim _F() As String = ThreeItems(_List)
             _List.ClickItem(0)
             _List.ClickItem(1)
-            Assert.Equal({"current 0 " & _F(0), "selected " & _F(0), "current 1 " & _F(1), "selected " & _F(1)}, _List.Events)
+            Assert.Equal({"current 0 " & _F(0), "selected " & _F(0), "current 1 " & _F(1), "selected " & _F(1)}, _List.Heard)
             Assert.Equal({1}, _List.Selected.SelectedIndex)
             _List.ClickItem(1)
             Assert.Null(_List.Selected.SelectedFile)
@@ -52,7 +52,7 @@ Public Class SelectionTests
             Assert.Equal({0, 1, 2}, _List.Selected.SelectedIndex)
             _List.ClickItem(1)
             _List.Mouse(MouseButtons.Right, New Point(390, 290))
-            File.WriteAllText("/tmp/dbg.txt", String.Join(vbLf, _List.Events) & vbLf & _List.GetItemRect(1).ToString())
+            File.WriteAllText("/tmp/dbg.txt", String.Join(vbLf, _List.Heard) & vbLf & _List.GetItemRect(1).ToString())
             Assert.Null(_List.Selected.SelectedIndex)
             Assert.Empty(Native(_List))
         End Using

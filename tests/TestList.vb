@@ -6,7 +6,7 @@ Public Class TestList
     Inherits OzTNLV
     Implements IDisposable
 
-    Public ReadOnly Events As New List(Of String)
+    Public ReadOnly Heard As New List(Of String)
     Public AllFiles() As String
     Public Completed As Boolean
     Public Selected As OzSelectedIndexChangedEventArgs
@@ -26,16 +26,16 @@ Public Class TestList
     End Sub
 
     Private Sub Me_Current(ByVal sender As Object, ByVal e As OzCurrentIndexChangedEventArgs) Handles Me.OzCurrentIndexChanged
-        Events.Add("current " & e.CurrentIndex & " " & e.CurrentFile)
+        Heard.Add("current " & e.CurrentIndex & " " & e.CurrentFile)
     End Sub
 
     Private Sub Me_Selected(ByVal sender As Object, ByVal e As OzSelectedIndexChangedEventArgs) Handles Me.OzSelectedIndexChanged
         Selected = e
-        Events.Add("selected " & If(e.SelectedFile Is Nothing, "", String.Join(",", e.SelectedFile)))
+        Heard.Add("selected " & If(e.SelectedFile Is Nothing, "", String.Join(",", e.SelectedFile)))
     End Sub
 
     Private Sub Me_Directory(ByVal sender As Object, ByVal e As OzDirectoryChangedEventArgs) Handles Me.OzDirectoryChanged
-        Events.Add("directory " & e.CurrentDirectory)
+        Heard.Add("directory " & e.CurrentDirectory)
     End Sub
 
     ''' <summary>Runs a request that rebuilds the list, waits for it and lets the items paint.</summary>
@@ -104,11 +104,10 @@ Public Class TestList
         Return _Dir
     End Function
 
-    ''' <summary>A PNG of one colour, written with a resolution, as Mono's decoder needs.</summary>
+    ''' <summary>A PNG of one colour. Not BMP: libgdiplus reads no resolution from BMP files.</summary>
     Public Shared Function NewImage(ByVal _File As String, ByVal _W As Integer, ByVal _H As Integer, ByVal _Col As Color) As String
         Directory.CreateDirectory(Path.GetDirectoryName(_File))
         Using _Bmp As New Bitmap(_W, _H)
-            _Bmp.SetResolution(96, 96)
             Using _Grp As Graphics = Graphics.FromImage(_Bmp)
                 _Grp.Clear(_Col)
             End Using
