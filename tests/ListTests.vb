@@ -6,13 +6,9 @@ Public Class ListTests
 
     <Fact>
     Public Sub Folder_ListsItsFilesSorted()
-        Dim _Dir As String = TestList.NewFolder()
-        For Each _Name As String In {"c.png", "a.png", "b.png"}
-            TestList.NewImage(Path.Combine(_Dir, _Name), 8, 8, Color.Green)
-        Next
-        Dim _Want() As String = {"a.png", "b.png", "c.png"}.Select(Function(n) Path.Combine(_Dir, n)).ToArray()
         Using _List As New TestList
-            _List.Build(Sub() _List.OzDirectory = _Dir)
+            Dim _Given() As String = _List.ShowFolder("c.png", "a.png", "b.png")
+            Dim _Want() As String = {_Given(1), _Given(2), _Given(0)}
             Assert.Equal(_Want, _List.AllFiles)
             Assert.Equal(_Want, _List.OzAllFiles)
         End Using

@@ -1,11 +1,5 @@
 ' Jobs 8, 11, 12 and 13: how items are drawn, and files dropped in and dragged out.
 Public Class LookAndDragTests
-    Private Shared Function OneItem(ByVal _List As TestList) As String
-        Dim _File As String = TestList.NewImage(Path.Combine(TestList.NewFolder(), "a.png"), 32, 32, Color.Green)
-        _List.Build(Sub() _List.OzDirectory = Path.GetDirectoryName(_File))
-        Return _File
-    End Function
-
     Private Shared Function Count(ByVal _Bmp As Bitmap, ByVal _Rect As Rectangle, ByVal _Match As Func(Of Color, Boolean)) As Integer
         Dim _N As Integer = 0
         For _X As Integer = _Rect.Left To _Rect.Right - 1
@@ -19,7 +13,7 @@ Public Class LookAndDragTests
     <Fact>
     Public Sub Draw_SelectedNameInOzSelectedColor_OnOzBackColor()
         Using _List As New TestList
-            OneItem(_List)
+            _List.ShowFolder("a.png")
             _List.OzSelectedColor = Color.Blue
             _List.OzBackColor = Color.Yellow
             _List.ClickItem(0)
@@ -34,7 +28,7 @@ Public Class LookAndDragTests
         Dim _Box As New Rectangle(0, 35, 13, 13)
         Dim _Ink As Func(Of Color, Boolean) = Function(c) c.ToArgb() <> Color.White.ToArgb()
         Using _List As New TestList
-            OneItem(_List)
+            _List.ShowFolder("a.png")
             Assert.Equal(0, Count(_List.DrawItemImage(0), _Box, _Ink))
             _List.OzCheckBox = True
             Dim _Unchecked As Integer = Count(_List.DrawItemImage(0), _Box, _Ink)
@@ -63,7 +57,7 @@ Public Class LookAndDragTests
     <Fact>
     Public Sub Drag_CarriesTheSelectedFilesToAnotherControl_NotBackToItself()
         Using _Src As New TestList, _Dst As New TestList(400)
-            Dim _File As String = OneItem(_Src)
+            Dim _File As String = _Src.ShowFolder("a.png")(0)
             _Src.ClickItem(0)
             Dim _Rect As Rectangle = _Src.RectangleToScreen(_Src.GetItemRect(0))
             Dim _X As Integer = _Rect.X + _Rect.Width \ 2, _Y As Integer = _Rect.Y + _Rect.Height \ 2

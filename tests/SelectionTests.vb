@@ -1,12 +1,5 @@
-' Jobs 6 to 10: selection by click, keys, check box, native change and code.
+' Jobs 6, 7, 9 and 10: selection by click, keys, native change and code.
 Public Class SelectionTests
-    Private Shared Function ThreeItems(ByVal _List As TestList) As String()
-        Dim _Dir As String = TestList.NewFolder()
-        Dim _Files() As String = {"a.png", "b.png", "c.png"}.Select(Function(n) TestList.NewImage(Path.Combine(_Dir, n), 8, 8, Color.Green)).ToArray()
-        _List.Build(Sub() _List.OzDirectory = _Dir)
-        Return _Files
-    End Function
-
     Private Shared Function Native(ByVal _List As TestList) As Integer()
         Return _List.SelectedIndices.Cast(Of Integer).OrderBy(Function(i) i).ToArray()
     End Function
@@ -14,7 +7,7 @@ Public Class SelectionTests
     <Fact>
     Public Sub Click_TogglesAnItem_CurrentFirst_SingleSelectionClearsThePrevious()
         Using _List As New TestList
-            Dim _F() As String = ThreeItems(_List)
+            Dim _F() As String = _List.ShowFolder("a.png", "b.png", "c.png")
             _List.ClickItem(0)
             _List.ClickItem(1)
             Assert.Equal({"current 0 " & _F(0), "selected " & _F(0), "current 1 " & _F(1), "selected " & _F(1)}, _List.Heard)
@@ -28,7 +21,7 @@ Public Class SelectionTests
     <Fact>
     Public Sub MultiSelect_SelectAllAndUnSelectAll_OnlyInMultipleSelection()
         Using _List As New TestList
-            ThreeItems(_List)
+            _List.ShowFolder("a.png", "b.png", "c.png")
             _List._SelectAll()
             Assert.Empty(Native(_List))
             _List.OzMultiSelect = True
@@ -42,7 +35,7 @@ Public Class SelectionTests
     <Fact>
     Public Sub MultiSelect_CtrlAInsertAndRightClickOffAnItem_SelectAllOrClearAll()
         Using _List As New TestList
-            ThreeItems(_List)
+            _List.ShowFolder("a.png", "b.png", "c.png")
             _List.OzMultiSelect = True
             _List.PressKeys(Keys.Control Or Keys.A)
             Assert.Equal({0, 1, 2}, Native(_List))
@@ -61,7 +54,7 @@ Public Class SelectionTests
     <Fact>
     Public Sub NativeSelectionChange_IsMirroredAndReported()
         Using _List As New TestList
-            Dim _F() As String = ThreeItems(_List)
+            Dim _F() As String = _List.ShowFolder("a.png", "b.png", "c.png")
             _List.ClickItem(0)
             _List.Items(2).Selected = True
             Assert.Equal({_F(2)}, _List.Selected.SelectedFile)
@@ -72,7 +65,7 @@ Public Class SelectionTests
     <Fact>
     Public Sub SelectedFile_SelectsTheListedPathsAndReadsThemBack()
         Using _List As New TestList
-            Dim _F() As String = ThreeItems(_List)
+            Dim _F() As String = _List.ShowFolder("a.png", "b.png", "c.png")
             _List.OzSelectedFile = {Path.Combine(Path.GetTempPath(), "missing.png")}
             Assert.Empty(Native(_List))
             _List.OzMultiSelect = True

@@ -46,6 +46,14 @@ Public Class TestList
         Pump(300)
     End Sub
 
+    ''' <summary>Lists a new folder of small green PNGs with these names; returns their paths as named.</summary>
+    Public Function ShowFolder(ByVal ParamArray _Names() As String) As String()
+        Dim _Dir As String = NewFolder()
+        Dim _Files() As String = _Names.Select(Function(n) NewImage(Path.Combine(_Dir, n), 8, 8, Color.Green)).ToArray()
+        Build(Sub() OzDirectory = _Dir)
+        Return _Files
+    End Function
+
     Public Sub WaitFor(ByVal _Cond As Func(Of Boolean))
         Dim _End As DateTime = DateTime.Now.AddSeconds(10)
         While Not _Cond() AndAlso DateTime.Now < _End
