@@ -285,7 +285,7 @@ Partial Public Class OzTNLV
     Public WriteOnly Property OzSrcFiles() As List(Of String)
         Set(ByVal value As List(Of String))
             Try
-                _SrcFileList.Clear()
+                If value IsNot _SrcFileList Then _SrcFileList.Clear()
                 _SrcFileList = value
                 _SrcDir = "%dummy%"
                 _MakList()
@@ -330,8 +330,9 @@ Partial Public Class OzTNLV
             Dim _File As String
             Try
                 ' Ignored while the list is empty. Matching paths are added to the selection
-                ' without clearing the rest, and the view scrolls to the first match in the order
-                ' given.
+                ' without clearing the rest (in single selection the earlier item is cleared, as a
+                ' click does), the view scrolls to the first match in the order given, and the
+                ' selection is reported.
                 If _LVIList.Count > 0 Then
                     _SelFileAry = value
                     _TopIdx = -1
@@ -340,17 +341,17 @@ Partial Public Class OzTNLV
                             '例外が発生するので、先に検索処理
                             _Idx = _LVIList.IndexOf(New _LVI(_File))
                             If _Idx > -1 Then
-                                _WkLVI = _LVIList.Item(_Idx)
-                                _WkLVI._IsSel = True
-                                _WkLVI._LVItm.Selected = True
-                                _LVIList(_Idx) = _WkLVI
+                                If Not _MultSel AndAlso _PrvSelIdx <> -1 AndAlso _PrvSelIdx <> _Idx Then _SelItm(_PrvSelIdx, False)
+                                _PrvSelIdx = _Idx
+                                _SelItm(_Idx, True)
                                 If _TopIdx = -1 Then
-                                    _TopIdx = _WkLVI._Idx
+                                    _TopIdx = _Idx
                                 End If
                             End If
                         Next
                         If _TopIdx > -1 Then
                             EnsureVisible(_TopIdx)
+                            _SndSelEvnt()
                         End If
                     End If
                 End If
@@ -620,8 +621,6 @@ Partial Public Class OzTNLV
                     End If
                 End Using
             Else
-                ' Square brackets are removed from folder paths before use.
-                _SrcDir = _SrcDir.Replace("[", "").Replace("]", "")
                 _Ext = System.IO.Path.GetExtension(_SrcDir).ToLower
                 ' A shortcut is followed only when its target is an existing folder. Shortcuts to
                 ' files, and broken shortcuts, give Nothing.
@@ -699,12 +698,16 @@ Partial Public Class OzTNLV
                         ' The stream is at its end after Extract, and decoding must start from the
                         ' beginning.
                         _SRC.Position = 0
-                        _RetBMP = New Bitmap(System.Drawing.Image.FromStream(_SRC))
+                        Using _Img As Image = System.Drawing.Image.FromStream(_SRC)
+                            _RetBMP = New Bitmap(_Img)
+                        End Using
                     End Using
                 End If
             End Using
             If _RetBMP IsNot Nothing Then
-                Return _MakTNImg(_RetBMP)
+                Using _RetBMP
+                    Return _MakTNImg(_RetBMP)
+                End Using
             End If
         Catch ex As Exception
             _LogOut(ex)
@@ -736,7 +739,9 @@ Partial Public Class OzTNLV
             End If
 
             If _RetBMP IsNot Nothing Then
-                Return _MakTNImg(_RetBMP)
+                Using _RetBMP
+                    Return _MakTNImg(_RetBMP)
+                End Using
             End If
         Catch ex As Exception
             _LogOut(ex)
@@ -810,7 +815,6 @@ Partial Public Class OzTNLV
                     ' returns _hBMP, which is the handle deleted on the next line.
                     _rtn = SelectObject(_sdc, _wnd)
                     DeleteObject(_rtn)
-                    DeleteDC(_sdc)
                     _SrcGrp.ReleaseHdc(_sdc)
                     _TGrp.ReleaseHdc(_tdc)
                 End Using
@@ -1050,7 +1054,7 @@ Partial Public Class OzTNLV
     Public Sub _dummy(ByVal m As System.Windows.Forms.Message)
         Try
             If m.Msg = WM_MOUSEMOVE Then
-                If _InDrag AndAlso Control.MouseButtons <> 0 And Windows.Forms.MouseButtons.None Then
+                If _InDrag AndAlso Control.MouseButtons <> Windows.Forms.MouseButtons.None Then
                     _MouMov()
                 End If
             Else
@@ -1123,6 +1127,11 @@ Partial Public Class OzTNLV
                 End If
                 _DrH = _CBY
                 _Grp.DrawImage(_bmp, _DrX, _DrY, _bmp.Width, _bmp.Height)
+            Else
+                ' Without a thumbnail, the check box and the name start at the item's top-left corner.
+                _CBPnt = e.Bounds.Location
+                _DrH = e.Bounds.Y
+                _chkW = e.Bounds.X + If(_ChkBx, 13, 0)
             End If
 
             If _ChkBx Then
@@ -1156,6 +1165,8 @@ Partial Public Class OzTNLV
             End If
             _sf = New RectangleF(_chkW, _DrH, _W, _H)
             _Grp.DrawString(e.Item.Text, e.Item.Font, _Col, _sf)
+            _BrsBck.Dispose()
+            _BrsSel.Dispose()
         Catch ex As Exception
             _LogOut(ex)
         End Try

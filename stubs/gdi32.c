@@ -1,5 +1,5 @@
 /* Stand-in for gdi32.dll, which Mono does not have; the one file of the project not in Visual Basic,
-   because a P/Invoke reaches only native code. OzTNLV.dll.config maps gdi32.dll to it. It makes the six
+   because a P/Invoke reaches only native code. OzTNLV.dll.config maps gdi32.dll to it. It makes the five
    calls OzTNLV uses work on libgdiplus's own handles, which are what Mono hands the code:
    Graphics.GetHdc() returns the GpGraphics (busy until ReleaseHdc), Bitmap.GetHbitmap() a new GpBitmap. */
 #include <stddef.h>
@@ -33,14 +33,8 @@ void *SelectObject(void *dc, void *obj)
     if (i < 0) return NULL;
     old = objs[i];
     objs[i] = obj;
+    if (!obj) dcs[i] = NULL; /* the DC's own (none) is back: the slot is free */
     return old;
-}
-
-int DeleteDC(void *dc)
-{
-    int i = slot(dc, 0);
-    if (i >= 0) dcs[i] = objs[i] = NULL;
-    return 1;
 }
 
 int DeleteObject(void *obj) { return obj && GdipDisposeImage(obj) == 0; }

@@ -11,6 +11,10 @@ Public Class ListTests
             Dim _Want() As String = {_Given(1), _Given(2), _Given(0)}
             Assert.Equal(_Want, _List.AllFiles)
             Assert.Equal(_Want, _List.OzAllFiles)
+
+            Dim _Img As String = TestList.NewImage(Path.Combine(TestList.NewFolder(), "x[1]", "a.png"), 8, 8, Color.Green)
+            _List.Build(Sub() _List.OzDirectory = Path.GetDirectoryName(_Img))
+            Assert.Equal({_Img}, _List.AllFiles)
         End Using
     End Sub
 
@@ -46,10 +50,16 @@ Public Class ListTests
         Dim _Dir As String = TestList.NewFolder()
         Dim _B As String = TestList.NewImage(Path.Combine(_Dir, "b.png"), 8, 8, Color.Green)
         Dim _A As String = TestList.NewImage(Path.Combine(_Dir, "a.png"), 8, 8, Color.Green)
+        Dim _Given As New List(Of String) From {_B, _A}
         Using _List As New TestList
-            _List.Build(Sub() _List.OzSrcFiles = New List(Of String) From {_B, _A})
+            _List.Build(Sub() _List.OzSrcFiles = _Given)
             Assert.Equal("current 0 " & _B, _List.Heard(0))
             Assert.Equal({_A, _B}, _List.AllFiles)
+
+            ' The same list, changed by its owner, is given again.
+            _Given.Remove(_B)
+            _List.Build(Sub() _List.OzSrcFiles = _Given)
+            Assert.Equal({_A}, _List.AllFiles)
         End Using
     End Sub
 

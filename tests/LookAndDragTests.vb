@@ -36,6 +36,12 @@ Public Class LookAndDragTests
             Dim _Checked As Integer = Count(_List.DrawItemImage(0), _Box, _Ink)
             Assert.NotEqual(0, _Unchecked)
             Assert.True(_Checked > _Unchecked, "no check mark")
+
+            ' An item with no thumbnail keeps its check box inside its own bounds.
+            Dim _Txt As String = Path.Combine(TestList.NewFolder(), "b.txt")
+            File.WriteAllText(_Txt, "")
+            _List.Build(Sub() _List.OzSrcFiles = New List(Of String) From {_Txt})
+            Assert.NotEqual(0, Count(_List.DrawItemImage(0, 50), New Rectangle(0, 50, 13, 13), _Ink))
         End Using
     End Sub
 

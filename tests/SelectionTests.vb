@@ -72,6 +72,9 @@ Public Class SelectionTests
             _List.OzSelectedFile = {_F(2), _F(0)}
             Assert.Equal({0, 2}, Native(_List))
             Assert.Equal({_F(0), _F(2)}, _List.OzSelectedFile)
+            _List.OzSelectedFile = {_F(1)}
+            Assert.Equal({0, 1, 2}, Native(_List))
+            Assert.Equal({0, 1, 2}, _List.Selected.SelectedIndex)
         End Using
     End Sub
 End Class

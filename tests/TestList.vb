@@ -92,11 +92,11 @@ Public Class TestList
         OnKeyUp(New KeyEventArgs(_Keys))
     End Sub
 
-    ''' <summary>Draws item _Idx through the control's own draw event onto a new bitmap.</summary>
-    Public Function DrawItemImage(ByVal _Idx As Integer) As Bitmap
-        Dim _Bmp As New Bitmap(120, 100)
+    ''' <summary>Draws item _Idx through the control's own draw event onto a new bitmap, _Top pixels down.</summary>
+    Public Function DrawItemImage(ByVal _Idx As Integer, Optional ByVal _Top As Integer = 0) As Bitmap
+        Dim _Bmp As New Bitmap(120, 100 + _Top)
         Using _Grp As Graphics = Graphics.FromImage(_Bmp)
-            OnDrawItem(New DrawListViewItemEventArgs(_Grp, Items(_Idx), New Rectangle(0, 0, 120, 100), _Idx, 0))
+            OnDrawItem(New DrawListViewItemEventArgs(_Grp, Items(_Idx), New Rectangle(0, _Top, 120, 100), _Idx, 0))
         End Using
         Return _Bmp
     End Function
