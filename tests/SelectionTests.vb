@@ -45,7 +45,6 @@ Public Class SelectionTests
             Assert.Equal({0, 1, 2}, _List.Selected.SelectedIndex)
             _List.ClickItem(1)
             _List.Mouse(MouseButtons.Right, New Point(390, 290))
-            File.WriteAllText("/tmp/dbg.txt", String.Join(vbLf, _List.Heard) & vbLf & _List.GetItemRect(1).ToString())
             Assert.Null(_List.Selected.SelectedIndex)
             Assert.Empty(Native(_List))
         End Using
