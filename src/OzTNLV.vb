@@ -147,8 +147,8 @@ Partial Public Class OzTNLV
     Private _SpiEnb As Boolean
     Private _ChkBx As Boolean
     Private _MultSel As Boolean
-    Private _NoWk As Boolean
-    Private _NoWk2 As Boolean
+    Private _InSelUpdate As Boolean
+    Private _InPress As Boolean
     Private _PrvSel As Boolean
     Private _Maked As Boolean
     Private _Abt As Boolean
@@ -172,7 +172,7 @@ Partial Public Class OzTNLV
     Private _Zip As ZipFile
     Private _Opt As ReadOptions
     Private _SPI As OzSPI.OzSpi
-    Private _Q_TN As Stack(Of String)
+    Private _Q_Dir As Stack(Of String)
     Private _Shell As IWshRuntimeLibrary.WshShell
 #End Region
 
@@ -516,9 +516,9 @@ Partial Public Class OzTNLV
 
 
         '-----DDS関連-----
-        _Q_TN = New Stack(Of String)
+        _Q_Dir = New Stack(Of String)
         _BGW = New BackgroundWorker
-        _Q_TN.Clear()
+        _Q_Dir.Clear()
         _Opt = New ReadOptions
         ' ZIP entry names are read as Shift_JIS.
         _Opt.Encoding = System.Text.Encoding.GetEncoding("shift_jis")
@@ -547,13 +547,13 @@ Partial Public Class OzTNLV
 
             ' If the worker holds the lock, this request is dropped rather than queued, and the
             ' list keeps its previous contents.
-            If Monitor.TryEnter(_Q_TN) Then
-                _Q_TN.Clear()
-                _Q_TN.Push(_SrcDir)
+            If Monitor.TryEnter(_Q_Dir) Then
+                _Q_Dir.Clear()
+                _Q_Dir.Push(_SrcDir)
                 ' Wakes the Monitor.Wait in _BGW_DoWork. The lock must be held here, which
                 ' TryEnter ensured.
-                Monitor.Pulse(_Q_TN)
-                Monitor.Exit(_Q_TN)
+                Monitor.Pulse(_Q_Dir)
+                Monitor.Exit(_Q_Dir)
             End If
 
         Catch ex As Exception
@@ -896,13 +896,13 @@ Partial Public Class OzTNLV
                     e.Cancel = True
                     Return
                 End If
-                If Monitor.TryEnter(_Q_TN) Then
-                    If _Q_TN.Count = 0 Then Monitor.Wait(_Q_TN)
-                    If _Q_TN.Count > 0 Then
-                        _Dir = New String(_Q_TN.Pop).Trim
+                If Monitor.TryEnter(_Q_Dir) Then
+                    If _Q_Dir.Count = 0 Then Monitor.Wait(_Q_Dir)
+                    If _Q_Dir.Count > 0 Then
+                        _Dir = New String(_Q_Dir.Pop).Trim
                         ' Only the newest request counts. Anything left on the stack is dropped so
                         ' that rapid folder changes build only the last one.
-                        _Q_TN.Clear()
+                        _Q_Dir.Clear()
                         If _Dir <> "" Then
                             Try
                                 ' The previous build thread is stopped and joined before the list
@@ -926,7 +926,7 @@ Partial Public Class OzTNLV
                             _Thd.Start(_Dir)
                         End If
                     End If
-                    Monitor.Exit(_Q_TN)
+                    Monitor.Exit(_Q_Dir)
                 End If
             Loop While Not _Abort
         Catch ex As Exception
@@ -988,9 +988,9 @@ Partial Public Class OzTNLV
                     End If
 
                     ReDim _sAry(_LVIList.Count - 1)
-                    ' While a selection update holds _NoWk, the completion event is not raised for
-                    ' this build.
-                    If Not (_Str <> "" AndAlso Not _NoWk) Then Exit Sub
+                    ' While a selection update holds _InSelUpdate, the completion event is not raised
+                    ' for this build.
+                    If Not (_Str <> "" AndAlso Not _InSelUpdate) Then Exit Sub
                     _idx = -1
                     For Each _Item As _LVI In _LVIList
                         _idx += 1
@@ -1305,7 +1305,7 @@ Partial Public Class OzTNLV
         Try
             _StrPnt = Cursor.Position
             _InDrag = True
-            _NoWk2 = True
+            _InPress = True
         Catch ex As Exception
             _LogOut(ex)
         End Try
@@ -1348,7 +1348,7 @@ Partial Public Class OzTNLV
                 RaiseEvent OzCurrentIndexChanged(Me, _CurArgs)
                 _SndSelEvnt()
             Else
-                If _MultSel AndAlso _LVIList.Count > 0 AndAlso Not _NoWk AndAlso e.Button = Windows.Forms.MouseButtons.Right Then
+                If _MultSel AndAlso _LVIList.Count > 0 AndAlso Not _InSelUpdate AndAlso e.Button = Windows.Forms.MouseButtons.Right Then
                     If _SelCnt = 0 Then
                         _SelItm(-2, True)
                     Else
@@ -1360,19 +1360,19 @@ Partial Public Class OzTNLV
         Catch ex As Exception
             _LogOut(ex)
         Finally
-            _NoWk2 = False
+            _InPress = False
         End Try
     End Sub
     ''' <summary>
     ''' Mirrors the native selection into the _IsSel flags when it changes by keyboard or code. Only
     ''' the first selected index is considered, and its flag is toggled. The native changes that
-    ''' _SelItm makes itself (_NoWk) are not mirrored back.
+    ''' _SelItm makes itself (_InSelUpdate) are not mirrored back.
     ''' </summary>
     Private Sub Me_SelectChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SelectedIndexChanged
         Dim _Idx, _mIdx, _TIdx As Integer
         Dim _IsSel As Boolean
         Try
-            If _NoWk2 OrElse _NoWk Then Exit Sub
+            If _InPress OrElse _InSelUpdate Then Exit Sub
             If SelectedIndices.Count = 0 Then
                 If _SelIdxAry Is Nothing OrElse _SelIdxAry.Length = 0 Then Exit Sub
                 _Idx = -1
@@ -1440,9 +1440,9 @@ Partial Public Class OzTNLV
                 SelectedIndices.Clear()
                 _SelCnt = 0
                 If _LVIList.Count > 0 Then
-                    ' _NoWk marks a selection update in progress. The right-click toggle and the
-                    ' completion list check it.
-                    _NoWk = True
+                    ' _InSelUpdate marks a selection update in progress. The right-click toggle and
+                    ' the completion list check it.
+                    _InSelUpdate = True
                     Me.Enabled = False
                     BeginUpdate()
                     Cursor = Cursors.WaitCursor
@@ -1464,7 +1464,7 @@ Partial Public Class OzTNLV
                     EndUpdate()
                     Me.Enabled = True
                     Focus()
-                    _NoWk = False
+                    _InSelUpdate = False
                 End If
             Else
                 _WkLVI = _LVIList.Item(_Idx)
@@ -1473,7 +1473,7 @@ Partial Public Class OzTNLV
                 If _WkLVI._IsSel = _Val Then
                     Exit Sub
                 End If
-                _NoWk = True
+                _InSelUpdate = True
                 Me.Enabled = False
                 BeginUpdate()
                 Cursor = Cursors.WaitCursor
@@ -1499,7 +1499,7 @@ Partial Public Class OzTNLV
                 EndUpdate()
                 Me.Enabled = True
                 Focus()
-                _NoWk = False
+                _InSelUpdate = False
             End If
         Catch ex As Exception
             _LogOut(ex)
