@@ -578,42 +578,42 @@ Partial Public Class OzTNLV
     ''' Returns full paths of the files directly inside a folder, or of the image entries directly
     ''' inside one folder of a ZIP. It returns Nothing when nothing can be read.
     ''' </summary>
-    Private Function _GetItem(ByVal _SrcDir As String) As String()
+    Private Function _GetItem(ByVal _Path As String) As String()
         Dim _Idx As Integer = -1
         Dim _RetAry() As String
         Dim _Ext As String
         Try
             _RetAry = Nothing
             ' A plain .zip path stands for the archive's root.
-            If _SrcDir.ToLower.EndsWith(".zip") Then _SrcDir &= "::"
-            If _SrcDir.Contains("::") Then 'zipファイルは専用処理
+            If _Path.ToLower.EndsWith(".zip") Then _Path &= "::"
+            If _Path.Contains("::") Then 'zipファイルは専用処理
                 If Not _ZipEnb Then
                     Return Nothing
                 End If
-                _ArcFile = _SrcDir.Substring(0, _SrcDir.IndexOf("::"))
+                _ArcFile = _Path.Substring(0, _Path.IndexOf("::"))
                 ' ZIP entry names use "/", so the requested folder is converted to match them. An
                 ' empty or "\" folder after "::" becomes the archive root.
-                _ArcDir = _SrcDir.Substring(_SrcDir.IndexOf("::") + 2).Replace("\", "/") '全て／に統一
+                _ArcDir = _Path.Substring(_Path.IndexOf("::") + 2).Replace("\", "/") '全て／に統一
                 Using _Zip As ZipFile = ZipFile.Read(_ArcFile, _Opt)
                     If _Zip IsNot Nothing Then
-                        For Each _File As ZipEntry In _Zip
-                            If _File Is Nothing OrElse _File.IsDirectory Then Continue For
+                        For Each _Entry As ZipEntry In _Zip
+                            If _Entry Is Nothing OrElse _Entry.IsDirectory Then Continue For
                             ' The leading "/" lets entry names be compared against _ArcDir, which
                             ' begins with "/". For example, entry "img/a.jpg" becomes "/img/a.jpg"
                             ' and matches folder "/img".
-                            Dim msg As String = "/" & _File.FileName
-                            If msg <> "" AndAlso msg.StartsWith(_ArcDir) Then
+                            Dim _EntryPath As String = "/" & _Entry.FileName
+                            If _EntryPath <> "" AndAlso _EntryPath.StartsWith(_ArcDir) Then
                                 '_ArcDirと一致フォルダーの直下の場合
-                                If msg.IndexOf("/", _ArcDir.Length + 1) = -1 Then
-                                    msg = msg.Substring(_ArcDir.Length)
-                                    _Ext = System.IO.Path.GetExtension(_File.FileName)
+                                If _EntryPath.IndexOf("/", _ArcDir.Length + 1) = -1 Then
+                                    _EntryPath = _EntryPath.Substring(_ArcDir.Length)
+                                    _Ext = System.IO.Path.GetExtension(_Entry.FileName)
                                     ' The extension is compared exactly as stored, so only entries
                                     ' whose extension matches the lowercase forms in _ExtList are
                                     ' listed.
                                     If Array.IndexOf(_ExtList, _Ext) > -1 Then
                                         _Idx += 1
                                         ReDim Preserve _RetAry(_Idx)
-                                        _RetAry(_Idx) = (_ArcFile & "::" & _ArcDir & msg).Replace("/", "\")
+                                        _RetAry(_Idx) = (_ArcFile & "::" & _ArcDir & _EntryPath).Replace("/", "\")
                                     End If
                                 End If
                             End If
@@ -621,24 +621,24 @@ Partial Public Class OzTNLV
                     End If
                 End Using
             Else
-                _Ext = System.IO.Path.GetExtension(_SrcDir).ToLower
+                _Ext = System.IO.Path.GetExtension(_Path).ToLower
                 ' A shortcut is followed only when its target is an existing folder. Shortcuts to
                 ' files, and broken shortcuts, give Nothing.
                 If _Ext = ".lnk" Then
-                    If Not System.IO.File.Exists(_SrcDir) Then
+                    If Not System.IO.File.Exists(_Path) Then
                         Return Nothing
                     Else
-                        Dim shortcut As IWshRuntimeLibrary.IWshShortcut = _Shell.CreateShortcut(_SrcDir)
+                        Dim shortcut As IWshRuntimeLibrary.IWshShortcut = _Shell.CreateShortcut(_Path)
                         If System.IO.Directory.Exists(shortcut.TargetPath) Then
-                            _SrcDir = shortcut.TargetPath
+                            _Path = shortcut.TargetPath
                         Else
                             Return Nothing
                         End If
                     End If
                 End If
-                If Not System.IO.Directory.Exists(_SrcDir) Then Return Nothing
+                If Not System.IO.Directory.Exists(_Path) Then Return Nothing
                 ' Every file in the folder is returned, whatever its extension.
-                _RetAry = System.IO.Directory.GetFiles(_SrcDir)
+                _RetAry = System.IO.Directory.GetFiles(_Path)
             End If
             Return _RetAry
         Catch ex As Exception
