@@ -772,9 +772,9 @@ Partial Public Class OzTNLV
     ''' </summary>
     Private Function _MakTNImg(ByVal _SrcBMP As Bitmap) As Bitmap
         Dim _RetBMP As Bitmap
-        Dim _hBMP, _sdc, _tdc, _wnd, _rtn As IntPtr
+        Dim _hBMP, _sdc, _tdc, _OldObj As IntPtr
         Dim _SW, _SH, _TW, _TH As Integer
-        Dim _sw2, _sh2 As Integer
+        Dim _DW, _DH As Integer
         Dim _ZM As Single
         Dim _DX, _DY As Integer
         Try
@@ -787,34 +787,33 @@ Partial Public Class OzTNLV
                     _TGrp.Clear(Color.Transparent)
                     _SW = _SrcBMP.Width
                     _SH = _SrcBMP.Height
-                    _sw2 = _TW
-                    _sh2 = _TH
+                    _DW = _TW
+                    _DH = _TH
                     ' Wide images fill the width. Tall and square images fill the height.
-                    If CDbl(_SW / _SH) > 1 Then
-                        _ZM = _sw2 / _SW
-                        _sh2 = (_SH * _sw2) / _SW
+                    If _SW / _SH > 1 Then
+                        _ZM = _DW / _SW
+                        _DH = (_SH * _DW) / _SW
                     Else
-                        _ZM = _sh2 / _SH
-                        _sw2 = (_SW * _sh2) / _SH
+                        _ZM = _DH / _SH
+                        _DW = (_SW * _DH) / _SH
                     End If
-                    _DX = (_TNSize.Width - _sw2) / 2
-                    _DY = (_TNSize.Height - _sh2) / 2
+                    _DX = (_TW - _DW) / 2
+                    _DY = (_TH - _DH) / 2
                     _sdc = _SrcGrp.GetHdc()
                     _tdc = _TGrp.GetHdc()
                     _hBMP = _SrcBMP.GetHbitmap()
-                    _wnd = SelectObject(_sdc, _hBMP)
+                    _OldObj = SelectObject(_sdc, _hBMP)
                     ' A straight copy is used only when no scaling is needed. Otherwise
                     ' COLORONCOLOR stretching drops pixels rather than blending them.
                     If _ZM = 1 Then
-                        BitBlt(_tdc, _DX, _DY, _sw2, _sh2, _sdc, 0, 0, SRCCOPY)
+                        BitBlt(_tdc, _DX, _DY, _DW, _DH, _sdc, 0, 0, SRCCOPY)
                     Else
                         SetStretchBltMode(_tdc, COLORONCOLOR)
-                        StretchBlt(_tdc, _DX, _DY, _sw2, _sh2, _sdc, 0, 0, _SW, _SH, SRCCOPY)
+                        StretchBlt(_tdc, _DX, _DY, _DW, _DH, _sdc, 0, 0, _SW, _SH, SRCCOPY)
                     End If
                     ' SelectObject returns the object it replaces. Selecting the old object back
-                    ' returns _hBMP, which is the handle deleted on the next line.
-                    _rtn = SelectObject(_sdc, _wnd)
-                    DeleteObject(_rtn)
+                    ' returns _hBMP, which is the handle deleted here.
+                    DeleteObject(SelectObject(_sdc, _OldObj))
                     _SrcGrp.ReleaseHdc(_sdc)
                     _TGrp.ReleaseHdc(_tdc)
                 End Using
