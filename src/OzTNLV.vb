@@ -1073,14 +1073,14 @@ Partial Public Class OzTNLV
     Private Sub Me_DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawListViewItemEventArgs) Handles Me.DrawItem
         Dim _CBPnt As Point
         Try
-            Dim _Col As System.Drawing.Brush = Brushes.Black
+            Dim _TxtBrs As System.Drawing.Brush = Brushes.Black
             Dim _BrsBck As New SolidBrush(_BakCol)
             Dim _BrsSel As New SolidBrush(_SelCol)
             Dim _IsSel As Boolean = _LVIList.Item(e.ItemIndex)._IsSel
             Dim _Idx As Integer = e.ItemIndex
             Dim _sz As SizeF = _LVIList.Item(e.ItemIndex)._TxtSize
             Dim _Grp As Graphics = e.Graphics
-            Dim _DrH, _DrY, _DrX, _DrW, _CBY, _chkW As Integer
+            Dim _TxtY, _DrY, _DrX, _CBX, _CBY, _TxtX As Integer
             Dim _bmp As System.Drawing.Bitmap
 
             _PrvDrwIdx = _Idx
@@ -1095,42 +1095,42 @@ Partial Public Class OzTNLV
                 If Alignment = ListViewAlignment.Top Then
                     _DrX = e.Bounds.X + CInt((e.Bounds.Width - _bmp.Width) / 2)
                     _DrY = e.Bounds.Y
-                    _DrW = e.Bounds.X
+                    _CBX = e.Bounds.X
                     _CBY = _DrY + _bmp.Height + 3
                     If _ChkBx Then
                         ' 13 pixels are left for the check box before the text, with the text
                         ' starting no further left than 21.
-                        _chkW = _DrW + 13
-                        If _chkW < 21 Then
-                            _chkW = 21
+                        _TxtX = _CBX + 13
+                        If _TxtX < 21 Then
+                            _TxtX = 21
                         End If
                     Else
-                        _chkW = e.Bounds.X + CInt((e.Bounds.Width - _sz.Width) / 2)
+                        _TxtX = e.Bounds.X + CInt((e.Bounds.Width - _sz.Width) / 2)
                     End If
-                    _CBPnt = New Point(_DrW, _CBY)
+                    _CBPnt = New Point(_CBX, _CBY)
                 Else
                     _DrX = e.Bounds.X + CInt((e.Bounds.Width - _bmp.Width) / 2)
                     _DrY = e.Bounds.Y + 8
-                    _DrW = e.Bounds.X
+                    _CBX = e.Bounds.X
                     _CBY = _DrY + _bmp.Height + 5
                     If _ChkBx Then
-                        _chkW = _DrW + 13
+                        _TxtX = _CBX + 13
                     Else
                         If _sz.Width > e.Bounds.Width Then
-                            _chkW = _DrW
+                            _TxtX = _CBX
                         Else
-                            _chkW = _DrW + CInt((e.Bounds.Width - _sz.Width) / 2)
+                            _TxtX = _CBX + CInt((e.Bounds.Width - _sz.Width) / 2)
                         End If
                     End If
-                    _CBPnt = New Point(_DrW, _CBY)
+                    _CBPnt = New Point(_CBX, _CBY)
                 End If
-                _DrH = _CBY
+                _TxtY = _CBY
                 _Grp.DrawImage(_bmp, _DrX, _DrY, _bmp.Width, _bmp.Height)
             Else
                 ' Without a thumbnail, the check box and the name start at the item's top-left corner.
                 _CBPnt = e.Bounds.Location
-                _DrH = e.Bounds.Y
-                _chkW = e.Bounds.X + If(_ChkBx, 13, 0)
+                _TxtY = e.Bounds.Y
+                _TxtX = e.Bounds.X + If(_ChkBx, 13, 0)
             End If
 
             If _ChkBx Then
@@ -1142,12 +1142,12 @@ Partial Public Class OzTNLV
             End If
 
             If _IsSel Then
-                _Col = _BrsSel
+                _TxtBrs = _BrsSel
             Else
-                _Col = Brushes.Black
+                _TxtBrs = Brushes.Black
             End If
             Dim _W, _H As Integer
-            Dim _sf As RectangleF
+            Dim _TxtRect As RectangleF
             ' In Left alignment, a name wider than the space left by the check box wraps into a
             ' box three lines tall. For example, with bounds 80 wide and check boxes on, a name 90
             ' wide gets width 67 and three lines.
@@ -1162,8 +1162,8 @@ Partial Public Class OzTNLV
                 _W = _sz.Width + 2
                 _H = _sz.Height
             End If
-            _sf = New RectangleF(_chkW, _DrH, _W, _H)
-            _Grp.DrawString(e.Item.Text, e.Item.Font, _Col, _sf)
+            _TxtRect = New RectangleF(_TxtX, _TxtY, _W, _H)
+            _Grp.DrawString(e.Item.Text, e.Item.Font, _TxtBrs, _TxtRect)
             _BrsBck.Dispose()
             _BrsSel.Dispose()
         Catch ex As Exception
