@@ -486,9 +486,7 @@ Partial Public Class OzTNLV
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
 
         _LVIList = New List(Of _LVI)
-        _LVIList.Clear()
         _SrcFileList = New List(Of String)
-        _SrcFileList.Clear()
         _SchPath = System.Environment.GetEnvironmentVariable("PATH").Split(";"c)
         _MsDx()
         _SelCnt = 0
@@ -518,7 +516,6 @@ Partial Public Class OzTNLV
         '-----DDS関連-----
         _Q_Dir = New Stack(Of String)
         _BGW = New BackgroundWorker
-        _Q_Dir.Clear()
         _Opt = New ReadOptions
         ' ZIP entry names are read as Shift_JIS.
         _Opt.Encoding = System.Text.Encoding.GetEncoding("shift_jis")
@@ -856,8 +853,6 @@ Partial Public Class OzTNLV
                         ' their full path.
                         If _Item._IsLnk Then
                             _SelFileAry(_idx) = _Item._LnkFile
-                        ElseIf _Item._IsZip Then
-                            _SelFileAry(_idx) = _Item._FullPath
                         Else
                             _SelFileAry(_idx) = _Item._FullPath
                         End If
@@ -887,7 +882,6 @@ Partial Public Class OzTNLV
             Dim _Abort As Boolean
             Dim _Dir As String
             Dim _Thd As Thread = Nothing
-            Dim _itmAry(0) As String
 
             Do
                 If _BGW.CancellationPending Then
@@ -898,7 +892,7 @@ Partial Public Class OzTNLV
                 If Monitor.TryEnter(_Q_Dir) Then
                     If _Q_Dir.Count = 0 Then Monitor.Wait(_Q_Dir)
                     If _Q_Dir.Count > 0 Then
-                        _Dir = New String(_Q_Dir.Pop).Trim
+                        _Dir = _Q_Dir.Pop.Trim
                         ' Only the newest request counts. Anything left on the stack is dropped so
                         ' that rapid folder changes build only the last one.
                         _Q_Dir.Clear()
@@ -953,7 +947,7 @@ Partial Public Class OzTNLV
     ''' touch controls must marshal to the UI thread themselves.
     ''' </summary>
     Private Sub _BGWSubWk(ByVal _Parm As Object)
-        Dim _itmAry(0), _sAry() As String
+        Dim _itmAry(0), _AllFiles() As String
         Dim _idx As Integer = -1
         Dim _Str As String = _Parm
 
@@ -964,14 +958,14 @@ Partial Public Class OzTNLV
             ' instead of a folder or archive.
             If _Str = "%dummy%" AndAlso _SrcFileList.Count > 0 Then
                 ReDim _itmAry(_SrcFileList.Count - 1)
-                For Each _Str2 As String In _SrcFileList
+                For Each _File As String In _SrcFileList
                     _idx += 1
-                    _itmAry(_idx) = _Str2
+                    _itmAry(_idx) = _File
                 Next
             Else
                 _itmAry = _GetItem(_Str)
             End If
-            _sAry = Nothing
+            _AllFiles = Nothing
             If _itmAry IsNot Nothing AndAlso _itmAry.Length > 0 AndAlso _itmAry(0) <> "" Then
                 ' Sorting here fixes display order. Item indexes in the events refer to this
                 ' sorted order, not to the order the caller gave.
@@ -986,19 +980,19 @@ Partial Public Class OzTNLV
                         _SetListSize(_LVIList.Count)
                     End If
 
-                    ReDim _sAry(_LVIList.Count - 1)
+                    ReDim _AllFiles(_LVIList.Count - 1)
                     ' While a selection update holds _InSelUpdate, the completion event is not raised
                     ' for this build.
-                    If Not (_Str <> "" AndAlso Not _InSelUpdate) Then Exit Sub
+                    If _InSelUpdate Then Exit Sub
                     _idx = -1
                     For Each _Item As _LVI In _LVIList
                         _idx += 1
-                        _sAry(_idx) = _Item._FullPath
+                        _AllFiles(_idx) = _Item._FullPath
                     Next
                 End If
             End If
             Dim _evnt As New OzMakeListViewCompletedEventArgs
-            _evnt.AllFiles = _sAry
+            _evnt.AllFiles = _AllFiles
             RaiseEvent OzMakeListViewCompleted(Me, _evnt)
         Catch ex As Exception
             _LogOut(ex)
@@ -1268,12 +1262,11 @@ Partial Public Class OzTNLV
                 ' an explicit file list holding only existing files and "::" paths.
                 If _Files.Length = 1 AndAlso (_FSys.ToLower.EndsWith(".zip") OrElse System.IO.Directory.Exists(_FSys)) Then
                     OzDirectory = _FSys
-                    Dim _CurArgs As New OzDirectoryChangedEventArgs
-                    _CurArgs.CurrentDirectory = _FSys
-                    RaiseEvent OzDirectoryChanged(Me, _CurArgs)
+                    Dim _DirArgs As New OzDirectoryChangedEventArgs
+                    _DirArgs.CurrentDirectory = _FSys
+                    RaiseEvent OzDirectoryChanged(Me, _DirArgs)
                 Else
                     Dim _Lst As New List(Of String)
-                    _Lst.Clear()
                     For Each _Str As String In _Files
                         If _Str.Contains("::") OrElse System.IO.File.Exists(_Str) Then
                             _Lst.Add(_Str)
@@ -1339,8 +1332,6 @@ Partial Public Class OzTNLV
                 ' For shortcuts the host receives the target path, not the .lnk file.
                 If _LVIList.Item(_Idx)._IsLnk Then
                     _CurArgs.CurrentFile = _LVIList.Item(_Idx)._LnkFile
-                ElseIf _LVIList.Item(_Idx)._IsZip Then
-                    _CurArgs.CurrentFile = _LVIList.Item(_Idx)._FullPath
                 Else
                     _CurArgs.CurrentFile = _LVIList.Item(_Idx)._FullPath
                 End If
@@ -1514,7 +1505,6 @@ Partial Public Class OzTNLV
     Private Sub _MouMov()
         Dim _Files() As String
         Dim _Dat As System.Windows.Forms.DataObject
-        Dim _DDA As System.Windows.Forms.DragDropEffects
         Dim _Idx As Integer
         Dim _Pos As Point
         Try
@@ -1533,7 +1523,7 @@ Partial Public Class OzTNLV
                     ' Only full paths are offered. ZIP items therefore carry the "archive::entry"
                     ' form, which only this control understands.
                     _Dat = New DataObject(DataFormats.FileDrop, _Files)
-                    _DDA = DoDragDrop(_Dat, DragDropEffects.Copy Or DragDropEffects.Move)
+                    DoDragDrop(_Dat, DragDropEffects.Copy Or DragDropEffects.Move)
                 End If
             End If
         Catch ex As Exception
