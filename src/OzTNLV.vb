@@ -1047,9 +1047,7 @@ Partial Public Class OzTNLV
     Public Sub _dummy(ByVal m As System.Windows.Forms.Message)
         Try
             If m.Msg = WM_MOUSEMOVE Then
-                If _InDrag AndAlso Control.MouseButtons <> Windows.Forms.MouseButtons.None Then
-                    _MouMov()
-                End If
+                _MouMov()
             Else
                 MyBase.WndProc(m)
             End If
@@ -1498,8 +1496,8 @@ Partial Public Class OzTNLV
         End Try
     End Sub
     ''' <summary>
-    ''' A drag starts only after the pointer moves more than 8 pixels from _StrPnt in screen
-    ''' coordinates. The array is sized by _SelCnt, so the count must equal the number of set _IsSel
+    ''' A drag starts only while a press on the control is held, after the pointer moves more than
+    ''' 8 pixels from _StrPnt in screen coordinates. The array is sized by _SelCnt, so the count must equal the number of set _IsSel
     ''' flags.
     ''' </summary>
     Private Sub _MouMov()
@@ -1508,6 +1506,7 @@ Partial Public Class OzTNLV
         Dim _Idx As Integer
         Dim _Pos As Point
         Try
+            If Not _InDrag OrElse Control.MouseButtons = Windows.Forms.MouseButtons.None Then Exit Sub
             ReDim _Files(0)
             _Idx = -1
             _Pos = Cursor.Position
@@ -1547,7 +1546,7 @@ Partial Public Class OzTNLV
         End Try
     End Sub
     Private Sub Me_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
-        If _InDrag AndAlso Control.MouseButtons <> Windows.Forms.MouseButtons.None Then _MouMov()
+        _MouMov()
     End Sub
 #End Region
 
